@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 
 Module OsOperations
 
-    Public Sub LockDrive(driveletter As String, UnlockDrive As Boolean?)
+    Public Sub LockDrive(Optional driveletter As String = Nothing, Optional UnlockDrive As Boolean? = Nothing)
         If Not UsbWallService.WatchMode Then
             ' UnlockDrive is tri-state. An If on a Nothing Boolean? is treated as False, so a
             ' clear request (Nothing) logs neither line here.
@@ -212,6 +212,11 @@ Module OsOperations
         End Try
         Return treadResult
     End Function
+
+    ' TextConvert, shared with BriteRen, logs through Logevent.
+    Public Sub Logevent(Message As String)
+        Log(Message)
+    End Sub
 
     Public Sub Log(Message As String)
         Dim _logFile As IO.StreamWriter = Nothing

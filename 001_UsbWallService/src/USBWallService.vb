@@ -132,6 +132,8 @@ Public Class USBWallService
     ''' locked earlier.
     ''' </summary>
     Public Sub EvaluateDriveForLock(DriveLetter As String, Optional BitlockerDelayed As Boolean = False)
+        ' CheckUsbPorts gives "E:\", events give "E:"; Driv and the lists want "E:".
+        DriveLetter = DriveLetter.TrimEnd("\"c)
         Log("Evaluating drive " + DriveLetter.ToString)
         Try
 

@@ -29,7 +29,8 @@ Public Class TraySetCanary : Implements ITray, IDisposable
     Dim ReceivedAlertTemplate As Integer = -1
     Dim IsFirstRunAfterNewUpdate As Boolean = False
     Dim HaveDisposedHandlers As Boolean = False
-    Dim CrcValue As String = "40E7F7DA"
+    Dim CrcValue As String = "6D312247"
+    Dim LastBaitFolder As String = String.Empty
 
 #Region " WATCHERS "
     Private WithEvents TraySystemWatcher1 As New FileSystemWatcher()
@@ -136,6 +137,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             If Not String.IsNullOrEmpty(strCustomPath) Then
                 FullPath = strDocPath & strCustomPath
             End If
+            LastBaitFolder = FullPath
 
 
             ' A custom name replaces all four base names but keeps the extensions, so
@@ -288,10 +290,10 @@ Public Class TraySetCanary : Implements ITray, IDisposable
     Private Sub RemoveBaitFiles(Optional ByVal NameOverride As String = "")
         Try
 
-            PdfName.ToString()
-            DocxName.ToString()
-            XlsxName.ToString()
-            MdbName.ToString()
+            ConditionalDelete(LastBaitFolder & "\" & PdfName)
+            ConditionalDelete(LastBaitFolder & "\" & DocxName)
+            ConditionalDelete(LastBaitFolder & "\" & XlsxName)
+            ConditionalDelete(LastBaitFolder & "\" & MdbName)
 
             If Not String.IsNullOrEmpty(strCustomFileName) Then
                 Dim tempname As String = strCustomFileName.ToString & ".pdf"
@@ -464,14 +466,14 @@ Public Class TraySetCanary : Implements ITray, IDisposable
 
                 If IsOriginal = False Then
                     Logevent("Tray taking action on CHANGED")
-                    Dim strPathToRegen As String = e.FullPath.Replace("\" & e.Name.ToString, "")
+                    Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
                     MakeHoneyPot(strPathToRegen, e.Name.ToString, True)
                     CallServiceOps(e)
                 End If
 
             ElseIf e.ChangeType = WatcherChangeTypes.Deleted Then
                 Logevent("Deletion being evaluated")
-                Dim strPathToRegen As String = e.FullPath.Replace("\" & e.Name.ToString, "")
+                Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
                 MakeHoneyPot(strPathToRegen, e.Name.ToString, False)
 
                 If AlertOnDelete = True Then
@@ -510,7 +512,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
                         If File.Exists(e.FullPath) = True Then
                             File.Delete(e.FullPath)
                         End If
-                        Dim strPathToRegen As String = e.FullPath.Replace("\" & e.Name.ToString, "")
+                        Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
                         MakeHoneyPot(strPathToRegen, e.Name.ToString, True)
                         CallServiceOps(e)
                         Result = True
@@ -567,7 +569,7 @@ ProceedToAlert:
                 ' For a rename e.Name is the new name, so stripping it and adding it back rebuilds
                 ' the path under the new name. For example, "C:\Docs\a.pdf" with name "a.pdf"
                 ' gives "C:\Docs" and then "C:\Docs\a.pdf".
-                tmpDocPath = e.FullPath.Replace("\" & e.Name.ToString, "")
+                tmpDocPath = IO.Path.GetDirectoryName(e.FullPath)
                 Dim tmpFileName As String = e.Name.ToString
                 serviceParams.Add(ReceivedAlertAction)
                 serviceParams.Add(ReceivedAlertTemplate)
