@@ -105,23 +105,26 @@ Public Class BriteRenPolicy
     End Function
 
     ''' <summary>
-    ''' Serves the key, one line per connection, until stopped.
+    ''' Serves the key, one line per connection, until stopped. The next pipe instance is made
+    ''' before the served one closes, so a client that connects meanwhile is not dropped.
     ''' </summary>
     Private Shared Sub ServeKey()
+        Dim pipe As NamedPipeServerStream = Nothing
         While Not KeyServerStop
             Try
-                Using pipe As New NamedPipeServerStream(KeyPipeName, PipeDirection.InOut, 1)
-                    pipe.WaitForConnection()
-                    If KeyServerStop Then Exit While
-                    Using writer As New StreamWriter(pipe)
-                        writer.WriteLine(ServedKey)
-                        writer.Flush()
-                    End Using
+                If pipe Is Nothing Then pipe = New NamedPipeServerStream(KeyPipeName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances)
+                pipe.WaitForConnection()
+                Dim served As NamedPipeServerStream = pipe
+                pipe = Nothing
+                If Not KeyServerStop Then pipe = New NamedPipeServerStream(KeyPipeName, PipeDirection.InOut, NamedPipeServerStream.MaxAllowedServerInstances)
+                Using writer As New StreamWriter(served)
+                    If Not KeyServerStop Then writer.WriteLine(ServedKey)
                 End Using
             Catch ex As Exception
                 Logevent("Key server threw exception: " & ex.Message)
                 Thread.Sleep(1000)
             End Try
         End While
+        If pipe IsNot Nothing Then pipe.Dispose()
     End Sub
 End Class
