@@ -27,7 +27,7 @@ Public MustInherit Class BriteRenTest
         UsingNewNameHelp = False
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         BriteRenPolicy.PolicyAction(New Policy With {.Value = "*UNDO*"}, Nothing)
         Registry.LocalMachine.DeleteSubKeyTree(StorePath, False)
         Directory.Delete(Dir, True)
