@@ -20,7 +20,8 @@ Public Class FSW
                 Log("Watch on " & drive & " ended")
                 Exit Do
             End If
-            If AuthCheck.GetDataFromPenStamp(drive, AuthCheck.HowToTxt) <> "bitlocked" Then
+            ' A pen that is gone is left to the removal event, which ends the watch.
+            If IO.Directory.Exists(drive.Substring(0, 2) & "\") AndAlso AuthCheck.GetDataFromPenStamp(drive, AuthCheck.HowToTxt) <> "bitlocked" Then
                 Log("Drive " & drive & " unlocked")
                 USBWallService.DriveWatchList.Remove(drive.ToUpper)
                 Using w As New USBWallService

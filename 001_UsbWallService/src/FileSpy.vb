@@ -16,8 +16,9 @@ Public Class FileSpy
     End Sub
 
     Public Shared Sub StopFileHandler()
-        If SyncTimer IsNot Nothing Then SyncTimer.Dispose()
         SyncLock Watchers
+            If SyncTimer IsNot Nothing Then SyncTimer.Dispose()
+            SyncTimer = Nothing
             For Each watcher In Watchers.Values
                 watcher.Dispose()
             Next
@@ -32,6 +33,8 @@ Public Class FileSpy
     Private Shared Sub SyncWatchers(state As Object)
         Try
             SyncLock Watchers
+                ' A sync that was under way when the handler stopped adds nothing.
+                If SyncTimer Is Nothing Then Return
                 Dim approved As List(Of String) = AuthenticatedList.Keys.ToList
                 For Each drive In Watchers.Keys.Except(approved).ToList
                     Watchers(drive).Dispose()

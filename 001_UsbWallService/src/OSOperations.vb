@@ -218,8 +218,13 @@ Module OsOperations
         Log(Message)
     End Sub
 
+    ' Callers on several threads (drive events, FSW, FileSpy) take turns, or the file is
+    ' refused to the second writer and its line lost.
+    Private ReadOnly LogLock As New Object
+
     Public Sub Log(Message As String)
         Dim _logFile As IO.StreamWriter = Nothing
+        Threading.Monitor.Enter(LogLock)
         Try
             ' The file is opened and closed on every call so nothing stays locked between
             ' messages. Every failure is swallowed, so logging never throws into callers.
@@ -247,6 +252,7 @@ Module OsOperations
                 End If
             Catch
             End Try
+            Threading.Monitor.Exit(LogLock)
         End Try
     End Sub
 

@@ -37,8 +37,11 @@ Public Module Globals
         End If
     End Sub
 
+    Private ReadOnly LogLock As New Object
+
     Public Sub Logevent(Message As String)
         Dim _logFile As IO.StreamWriter = Nothing
+        Threading.Monitor.Enter(LogLock)
         Try
             ' Opened and closed on every call; every failure is swallowed, so logging never
             ' throws into callers.
@@ -52,6 +55,7 @@ Public Module Globals
                 If _logFile IsNot Nothing Then _logFile.Close()
             Catch
             End Try
+            Threading.Monitor.Exit(LogLock)
         End Try
     End Sub
 End Module
