@@ -32,7 +32,6 @@ Public Class AuthCheck
         Catch ex As DirectoryNotFoundException
             Return String.Empty
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-            Log("Stamp on " & drive & " can not be read: " & ex.Message)
             Return "bitlocked"
         End Try
     End Function
