@@ -21,6 +21,7 @@ Public MustInherit Class BriteRenTest
     Protected Sub New()
         Directory.CreateDirectory(Path.Combine(Dir, "LTSvc"))
         Environment.SetEnvironmentVariable("windir", Dir)
+        Registry.LocalMachine.DeleteSubKeyTree(StorePath, False)
         Registry.LocalMachine.CreateSubKey(StorePath).Close()
         XMLDataConfig = String.Empty
         _SiteKeyI = String.Empty

@@ -24,6 +24,7 @@ Public MustInherit Class UsbWallTest
         Environment.SetEnvironmentVariable("windir", Nothing)
         Environment.SetEnvironmentVariable("SystemDrive", "C:")
         Registry.LocalMachine.CreateSubKey(ExplorerPath).Close()
+        Registry.LocalMachine.DeleteSubKeyTree(StorePath, False)
         Registry.LocalMachine.CreateSubKey(StorePath).Close()
         AuthCheck.Enhanced = False
         AuthCheck.HowToTxt = String.Empty
