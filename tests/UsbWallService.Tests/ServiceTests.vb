@@ -25,12 +25,18 @@ Public Class ServiceRunTests
     <Fact>
     Public Sub StartSweepsPresentPensAndStopClearsMask()
         Approve("PEN-1")
+        Using store = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(StorePath, True)
+            store.SetValue("CDExcept", "1")
+            store.SetValue("EnhancedLogs", "true")
+        End Using
         Pen("E")
         Pen("F", "PEN-1")
         Dim pid As Integer = StartService("-wall")
         WaitUntil(Function() LogText().Contains("FileSpy watching F:"))
         Dim log As String = LogText()
         Assert.Contains("Standard encryption flag found", log)
+        Assert.Contains("CDRom64 exception applied.", log)
+        Assert.Contains("Enhanced logs active.", log)
         Assert.Contains("Drive E: Locked - no stamp.", log)
         Assert.Contains("Drive F: is approved for use.", log)
         Assert.Equal(16, Mask())
