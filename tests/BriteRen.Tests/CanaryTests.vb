@@ -57,6 +57,14 @@ Public Class CanaryTests
         Return Path.Combine(Docs, name)
     End Function
 
+    ''' <summary>
+    ''' Overwrites a bait from another process, as ransomware would; a write from this process
+    ''' would meet Mono's in-process sharing checks when the tray rewrites the bait.
+    ''' </summary>
+    Private Shared Sub Tamper(file As String)
+        Process.Start("sh", "-c ""printf encrypted > '" & file & "'""").WaitForExit()
+    End Sub
+
     Private Function SetUp(Optional customPath As String = "", Optional customName As String = "") As Object
         Return Tray.MessageFromService(New Object() {Docs, customPath, customName, True, False, "Ticket", 4, False})
     End Function
@@ -80,7 +88,7 @@ Public Class CanaryTests
     <Fact>
     Public Sub ChangedBaitIsRewrittenAndAlertedButTouchIsNot()
         SetUp()
-        File.WriteAllText(Bait("A-BriteRen-X48.docx"), "encrypted")
+        Tamper(Bait("A-BriteRen-X48.docx"))
         WaitUntil(Function() TrayHost.Calls.Count = 1 AndAlso File.Exists(Bait("A-BriteRen-X48.docx")) AndAlso File.ReadAllText(Bait("A-BriteRen-X48.docx")) = CanaryText)
         Assert.Equal(New Object() {9090, "Ticket", 4, Bait("A-BriteRen-X48.docx"), "changed"}, TrayHost.Calls.First)
 
@@ -111,9 +119,9 @@ Public Class CanaryTests
     <Fact>
     Public Sub SecondAlertWithinTenSecondsIsSuppressed()
         SetUp()
-        File.WriteAllText(Bait("A-BriteRen-X48.docx"), "encrypted")
+        Tamper(Bait("A-BriteRen-X48.docx"))
         WaitUntil(Function() TrayHost.Calls.Count = 1)
-        File.WriteAllText(Bait("A-BriteRen-X50.mdb"), "encrypted")
+        Tamper(Bait("A-BriteRen-X50.mdb"))
         WaitUntil(Function() File.Exists(Bait("A-BriteRen-X50.mdb")) AndAlso File.ReadAllText(Bait("A-BriteRen-X50.mdb")) = CanaryText)
         Threading.Thread.Sleep(1000)
         Assert.Equal(1, TrayHost.Calls.Count)
@@ -123,7 +131,7 @@ Public Class CanaryTests
     Public Sub UndoStopsWatchingAndUserUndoRemovesUnchangedBaits()
         SetUp()
         Assert.Null(Tray.MessageFromService(New Object() {"*UNDO*"}))
-        File.WriteAllText(Bait("A-BriteRen-X48.docx"), "encrypted")
+        Tamper(Bait("A-BriteRen-X48.docx"))
         Threading.Thread.Sleep(3000)
         Assert.Empty(TrayHost.Calls)
         Assert.Equal("encrypted", File.ReadAllText(Bait("A-BriteRen-X48.docx")))
