@@ -83,12 +83,15 @@ Public MustInherit Class UsbWallTest
         End Using
     End Function
 
+    ''' <summary>
+    ''' The service's log, read by another process: Mono checks file sharing within a process,
+    ''' where a read at the moment of a write would make the service drop that line.
+    ''' </summary>
     Protected Function LogText() As String
         Dim logFile As String = Path.Combine(WorkDir, "%windir%\temp\USBlog.txt")
         If Not File.Exists(logFile) Then Return ""
-        ' Read with write sharing, so the service's own writes are not refused meanwhile.
-        Using reader As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
-            Return reader.ReadToEnd()
+        Using reader As Process = Process.Start(New ProcessStartInfo("cat", """" & logFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return reader.StandardOutput.ReadToEnd()
         End Using
     End Function
 
