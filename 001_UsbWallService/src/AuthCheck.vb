@@ -18,7 +18,7 @@ Public Class AuthCheck
     ''' decrypted with the key), and "bitlocked" when the stamp is there but cannot be read.
     ''' </summary>
     Public Shared Function GetDataFromPenStamp(drive As String, Optional key As String = "") As String
-        Dim stampPath As String = Path.Combine(drive.Substring(0, 2) & "\", StampFileName)
+        Dim stampPath As String = Path.Combine(PenRoot(drive), StampFileName)
         Try
             Dim text As String = File.ReadAllText(stampPath)
             If String.IsNullOrEmpty(key) Then
@@ -34,6 +34,13 @@ Public Class AuthCheck
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
             Return "bitlocked"
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The root of a drive given as "E:" (events) or "E:\" (CheckUsbPorts): "E:\".
+    ''' </summary>
+    Public Shared Function PenRoot(drive As String) As String
+        Return drive.Substring(0, 2) & "\"
     End Function
 
     ''' <summary>

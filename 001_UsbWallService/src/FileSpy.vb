@@ -41,7 +41,7 @@ Public Class FileSpy
                     Watchers.Remove(drive)
                 Next
                 For Each drive In approved.Except(Watchers.Keys).ToList
-                    Dim watcher As New FileSystemWatcher(drive.Substring(0, 2) & "\") With {.IncludeSubdirectories = True}
+                    Dim watcher As New FileSystemWatcher(AuthCheck.PenRoot(drive)) With {.IncludeSubdirectories = True}
                     AddHandler watcher.Created, AddressOf FileActivity
                     AddHandler watcher.Changed, AddressOf FileActivity
                     AddHandler watcher.Deleted, AddressOf FileActivity
