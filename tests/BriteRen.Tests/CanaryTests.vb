@@ -57,6 +57,10 @@ Public Class CanaryTests
         Return Path.Combine(Docs, name)
     End Function
 
+    Private Function HoldsCanary(name As String) As Boolean
+        Return File.Exists(Bait(name)) AndAlso File.ReadAllText(Bait(name)) = CanaryText
+    End Function
+
     ''' <summary>
     ''' Overwrites a bait from another process, as ransomware would; a write from this process
     ''' would meet Mono's in-process sharing checks when the tray rewrites the bait.
@@ -89,7 +93,7 @@ Public Class CanaryTests
     Public Sub ChangedBaitIsRewrittenAndAlertedButTouchIsNot()
         SetUp()
         Tamper(Bait("A-BriteRen-X48.docx"))
-        WaitUntil(Function() TrayHost.Calls.Count = 1 AndAlso File.Exists(Bait("A-BriteRen-X48.docx")) AndAlso File.ReadAllText(Bait("A-BriteRen-X48.docx")) = CanaryText)
+        WaitUntil(Function() TrayHost.Calls.Count = 1 AndAlso HoldsCanary("A-BriteRen-X48.docx"))
         Assert.Equal(New Object() {9090, "Ticket", 4, Bait("A-BriteRen-X48.docx"), "changed"}, TrayHost.Calls.First)
 
         ResetThrottle()
@@ -122,7 +126,7 @@ Public Class CanaryTests
         Tamper(Bait("A-BriteRen-X48.docx"))
         WaitUntil(Function() TrayHost.Calls.Count = 1)
         Tamper(Bait("A-BriteRen-X50.mdb"))
-        WaitUntil(Function() File.Exists(Bait("A-BriteRen-X50.mdb")) AndAlso File.ReadAllText(Bait("A-BriteRen-X50.mdb")) = CanaryText)
+        WaitUntil(Function() HoldsCanary("A-BriteRen-X50.mdb"))
         Threading.Thread.Sleep(1000)
         Assert.Equal(1, TrayHost.Calls.Count)
     End Sub
