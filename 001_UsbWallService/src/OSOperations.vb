@@ -31,6 +31,7 @@ Module OsOperations
                 If curlock = -1 Then
                     'No value - reg not found - create Reg key - will write zero below
                     WriteNoViewReg()
+                    curlock = 0
                 End If
 
                 If (curlock < -1) Then
@@ -40,12 +41,11 @@ Module OsOperations
                 Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\Explorer", True)
 
                     ' Worked example: NoViewOnDrive is 48 (E: 16 + F: 32). Unlocking F: gives
-                    ' 48 - 32 = 16, and locking G: gives 48 + 64 = 112. Locking adds rather
-                    ' than ORs, so the mask stays correct only if each drive is locked once
-                    ' before it is unlocked.
+                    ' 48 - 32 = 16, and locking G: gives 48 Or 64 = 112. Locking a drive that is
+                    ' already locked leaves the mask as it is.
                     If UnlockDrive Then 'Unlock Drive
                         LockVal = curlock - NewLock
-                        If LockVal < 0 Then
+                        If (curlock And NewLock) <> NewLock Then
                             'Trying to unlock a drive that was not locked - start over
                             Log("Unlock request results in negative value - resetting")
                             ' Rebuild from scratch: clear the mask to 0, then re-evaluate
@@ -71,7 +71,7 @@ Module OsOperations
                         ' Nothing also lands here, because Not Nothing is not True, so it
                         ' falls through to the ElseIf and clears the mask.
                         If Not UnlockDrive Then 'Lock Drive
-                            LockVal = curlock + NewLock
+                            LockVal = curlock Or NewLock
                         ElseIf UnlockDrive Is Nothing Then
                             LockVal = 0
                             Log("Clearing NoViewOnDrive value")
@@ -116,7 +116,7 @@ Module OsOperations
         Try
             ' CreateSubKey makes sure the Policies\Explorer key exists before it is opened for
             ' writing.
-            Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\Explorer")
+            Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\Explorer").Close()
 
             Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Policies\Explorer", True)
                 key.SetValue("NoViewOnDrive", 0, Microsoft.Win32.RegistryValueKind.DWord)
@@ -135,12 +135,13 @@ Module OsOperations
             rval = CType(Microsoft.Win32.Registry.LocalMachine.GetValue("SOFTWARE\LabTech\Plugins\BriteRen\store\XMLUsbPens", Nothing), Microsoft.Win32.RegistryValueKind)
             If rval = RegistryValueKind.Unknown Then
                 Log("GetApproveList using secondary lookup")
-                Dim splitKey = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64).OpenSubKey("SOFTWARE\LabTech\Plugins\BriteRen\store")
-                If Not splitKey Is Nothing Then
-                    ' This gives Nothing if the value is absent, so callers can get Nothing as
-                    ' well as String.Empty.
-                    apList = CType(splitKey.GetValue("XMLUsbPens"), String)
-                End If
+                Using baseKey = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64), splitKey = baseKey.OpenSubKey("SOFTWARE\LabTech\Plugins\BriteRen\store")
+                    If Not splitKey Is Nothing Then
+                        ' This gives Nothing if the value is absent, so callers can get Nothing as
+                        ' well as String.Empty.
+                        apList = CType(splitKey.GetValue("XMLUsbPens"), String)
+                    End If
+                End Using
             Else
                 apList = CType(rval, String)
             End If
@@ -262,7 +263,7 @@ Module OsOperations
     ''' leaves the mask unchanged.
     ''' </summary>
     Public Function Driv(ByVal Drive As String) As Integer
-        If Drive.ToUpper = "A:" Then Return 0
+        If Drive.ToUpper = "A:" Then Return 1
         If Drive.ToUpper = "B:" Then Return 2
         If Drive.ToUpper = "C:" Then Return 4
         If Drive.ToUpper = "D:" Then Return 8

@@ -213,17 +213,18 @@ Public Class USBWallService
         Try
             ' If there is no connection within 2000 ms, an empty string is returned and the caller
             ' locks the drive. Only the first line sent over the pipe is used.
-            Dim Pipe As New NamedPipeClientStream(".", "{af281300-3541-4d49-9c31-005efd500a0d}", PipeDirection.InOut, PipeOptions.None)
-            If Not Pipe.IsConnected Then
-                Try
-                    Pipe.Connect(2000)
-                Catch ex As Exception
-                    Return String.Empty
-                End Try
-            End If
-            Dim MyStream As New StreamReader(Pipe)
-            HowToText = MyStream.ReadLine()
-            Pipe.Close()
+            Using Pipe As New NamedPipeClientStream(".", "{af281300-3541-4d49-9c31-005efd500a0d}", PipeDirection.InOut, PipeOptions.None)
+                If Not Pipe.IsConnected Then
+                    Try
+                        Pipe.Connect(2000)
+                    Catch ex As Exception
+                        Return String.Empty
+                    End Try
+                End If
+                Dim MyStream As New StreamReader(Pipe)
+                HowToText = MyStream.ReadLine()
+                Pipe.Close()
+            End Using
         Catch ex As Exception
             Log(MethodBase.GetCurrentMethod.ToString + " threw exception: " + ex.GetBaseException.ToString + "- " + ex.Message)
         End Try

@@ -20,7 +20,12 @@ Public Class RuleTests
 
     <Fact>
     Public Sub LockDriveAddsSubtractsResetsAndClears()
+        ' With no policy key yet, the key is made and only E: is hidden; a repeated insert of F:
+        ' hides F: once.
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(ExplorerPath)
         LockDrive("E:", False)
+        Assert.Equal(16, Mask())
+        LockDrive("F:", False)
         LockDrive("F:", False)
         Assert.Equal(48, Mask())
         LockDrive("F:", True)
@@ -33,6 +38,11 @@ Public Class RuleTests
         Pen("E")
         LockDrive("G:", True)
         Assert.Equal(16, Mask())
+        ' A repeated removal of D: is an unlock of a drive that is not locked: rebuilt too.
+        LockDrive("D:", False)
+        LockDrive("D:", True)
+        LockDrive("D:", True)
+        Assert.Equal(16, Mask())
         LockDrive()
         Assert.Equal(0, Mask())
     End Sub
@@ -41,7 +51,7 @@ Public Class RuleTests
     Public Sub DrivMapsOnlyLetterAndColon()
         Assert.Equal(16, Driv("E:"))
         Assert.Equal(33554432, Driv("z:"))
-        Assert.Equal(0, Driv("A:"))
+        Assert.Equal(1, Driv("A:"))
         Assert.Equal(0, Driv("E:\"))
     End Sub
 
