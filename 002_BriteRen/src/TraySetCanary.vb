@@ -55,6 +55,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
     Private Shared ReadOnly _instance As New Lazy(Of TraySetCanary)(Function() New TraySetCanary(), System.Threading.LazyThreadSafetyMode.ExecutionAndPublication)
     Private Shared MonitorIsActive As Boolean = True
     Private Shared LastTimeAlerted As Nullable(Of DateTime) = Nothing
+    Private Shared ReadOnly AlertThrottleLock As New Object
 
     Private ReadOnly Property Name As String Implements ITray.Name
         Get
@@ -65,6 +66,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                KillHandles(0, True)
                 trayHost = Nothing
             End If
         End If
@@ -369,7 +371,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
 
 #Region "Check CrcValue against CRC for givenpath.  False means no match"
     ''' <summary>
-    ''' An unreadable file yields False, so callers treat it as modified and regenerate it.
+    ''' An unreadable file throws to the caller, which decides whether a sync client holds it.
     ''' </summary>
     Private Function CrcIsOriginal(ByVal filepath As String) As Boolean
         Dim Result As Boolean = False
@@ -389,6 +391,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             End If
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception " & ex.GetBaseException.ToString() & "- " & ex.Message)
+            Throw
         End Try
         Logevent("CrcIsOriginal = " & Result.ToString)
         Return Result
@@ -519,7 +522,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
                     End If
 
                 Catch ex2 As Exception
-                    Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception " & ex.GetBaseException.ToString() & "- " & ex.Message)
+                    Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception " & ex2.GetBaseException.ToString() & "- " & ex2.Message)
                 End Try
             End If
         End Try
@@ -538,22 +541,24 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             End If
 
             'Suppress so we dont spam tickets
-            If LastTimeAlerted Is Nothing Then
-                LastTimeAlerted = DateTime.Now
-                GoTo ProceedToAlert
-            End If
+            SyncLock AlertThrottleLock
+                If LastTimeAlerted Is Nothing Then
+                    LastTimeAlerted = DateTime.Now
+                    GoTo ProceedToAlert
+                End If
 
-            Dim TimeSinceLastAlert As TimeSpan = DateTime.Now - LastTimeAlerted.Value
-            ' Alerts are throttled to one per 10000 ms (10 s). A suppressed alert does not move
-            ' LastTimeAlerted, so the window runs from the last alert actually sent. Because the
-            ' field is Shared, the window covers every instance.
-            If TimeSinceLastAlert.TotalMilliseconds < 10000 Then
-                Logevent("Alert suppressed")
-                Return Nothing
-            End If
+                Dim TimeSinceLastAlert As TimeSpan = DateTime.Now - LastTimeAlerted.Value
+                ' Alerts are throttled to one per 10000 ms (10 s). A suppressed alert does not move
+                ' LastTimeAlerted, so the window runs from the last alert actually sent. Because the
+                ' field is Shared, the window covers every instance.
+                If TimeSinceLastAlert.TotalMilliseconds < 10000 Then
+                    Logevent("Alert suppressed")
+                    Return Nothing
+                End If
 
 ProceedToAlert:
-            LastTimeAlerted = DateTime.Now
+                LastTimeAlerted = DateTime.Now
+            End SyncLock
             Dim serviceParams As List(Of Object) = New List(Of Object)
 
             ' The list is positional, with four entries per alert: action, template, path, change
@@ -566,11 +571,11 @@ ProceedToAlert:
             If RenameEvent = True Then
 
                 Dim tmpDocPath As String = String.Empty
-                ' For a rename e.Name is the new name, so stripping it and adding it back rebuilds
-                ' the path under the new name. For example, "C:\Docs\a.pdf" with name "a.pdf"
+                ' For a rename e.Name is the new name, so the folder is joined with the old name to
+                ' report the original path. For example, "C:\Docs\b.pdf" renamed from "a.pdf"
                 ' gives "C:\Docs" and then "C:\Docs\a.pdf".
                 tmpDocPath = IO.Path.GetDirectoryName(e.FullPath)
-                Dim tmpFileName As String = e.Name.ToString
+                Dim tmpFileName As String = CType(e, RenamedEventArgs).OldName.ToString
                 serviceParams.Add(ReceivedAlertAction)
                 serviceParams.Add(ReceivedAlertTemplate)
                 serviceParams.Add(tmpDocPath.ToString & "\" & tmpFileName.ToString)

@@ -121,6 +121,7 @@ Public Class clsConfig
                             XMLScInfoData = XMLScInfoData & vbCrLf & "<" & xmlnode1.ChildNodes(i).Name & ">" & xmlnode1.ChildNodes(i).InnerText & "</" & xmlnode1.ChildNodes(i).Name & ">"
                         Next
                         XMLScInfoData = XMLScInfoData & "</Table>" + vbCrLf + "</NewDataSet>"
+                        XMLScInfoData = Replace(XMLScInfoData, "&", "&amp;")
                     Else
                         XMLScInfoData = "<NewDataSet><Table></Table></NewDataSet>"
                     End If
@@ -276,7 +277,7 @@ Public Class clsConfig
                         Logevent("Workstation FW Config is Not a valid Base64 String...Will Not Process")
                     End If
                 End If
-            Catch ex As NullReferenceException
+            Catch ex As Exception
                 Logevent("ProcessConfigData-TWFWCfg threw exception: " & ex.GetBaseException.ToString & "- " & ex.Message)
             End Try
 
@@ -313,7 +314,7 @@ Public Class clsConfig
                         Logevent("Server FW Config is Not a valid Base64 String...Will Not Process")
                     End If
                 End If
-            Catch ex As NullReferenceException
+            Catch ex As Exception
                 Logevent("ProcessConfigData-TWFWCfg threw exception: " & ex.GetBaseException.ToString & "- " & ex.Message)
             End Try
 
@@ -376,6 +377,7 @@ Public Class clsConfig
                     RegistryKey.DeleteValue("IsolateRestoreTitle", False)
                     RegistryKey.DeleteValue("IsolateRestoreBody", False)
                     RegistryKey.DeleteValue("TWAdminNotice", False)
+                    RegistryKey.Close()
                 Else
                     Logevent("Processing Sitekey from Config")
                     Try
@@ -495,8 +497,6 @@ Public Class clsConfig
                         End If
                     End If
 
-                    ' The key is closed only on this branch. The branch that removes values
-                    ' leaves it open.
                     RegistryKey.Close()
                     RegistryKey.Dispose()
 

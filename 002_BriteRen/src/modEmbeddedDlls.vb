@@ -19,7 +19,7 @@ Module modEmbeddedDLLs
 
             If Resources.Contains(file) Then
                 Using s As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(file)
-                    Dim data() As Byte = New [Byte](CInt(s.Length)) {}
+                    Dim data() As Byte = New [Byte](CInt(s.Length) - 1) {}
                     s.Read(data, 0, CInt(s.Length))
 
                     Return Assembly.Load(data)

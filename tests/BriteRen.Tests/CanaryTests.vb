@@ -121,6 +121,18 @@ Public Class CanaryTests
     End Sub
 
     <Fact>
+    Public Sub BaitHeldBySyncClientIsLeftAlone()
+        SetUp("/iCloud Drive")
+        Dim bait As String = Path.Combine(Docs & "/iCloud Drive", "A-BriteRen-X48.docx")
+        Using syncClient As New FileStream(bait, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Process.Start("touch", """" & bait & """").WaitForExit()
+            Threading.Thread.Sleep(3000)
+        End Using
+        Assert.Contains("Change caused by cloud sync - ignoring", LogText())
+        Assert.Empty(TrayHost.Calls)
+    End Sub
+
+    <Fact>
     Public Sub SecondAlertWithinTenSecondsIsSuppressed()
         SetUp()
         Tamper(Bait("A-BriteRen-X48.docx"))

@@ -24,6 +24,9 @@ Public Class PluginTests
         Assert.Contains("<twnEnableUAC>1</twnEnableUAC>", StoreValue("XMLDataConfig"))
         Assert.Equal("1", ConfigData.Rows(0)("twnEnableUAC"))
         Assert.Contains("<ScHost>sc.test</ScHost>", StoreValue("ScInfo"))
+        Dim scInfo As New Xml.XmlDocument
+        scInfo.LoadXml(StoreValue("ScInfo"))
+        Assert.Equal("https://sc.test/?a=1&b=2", scInfo.SelectSingleNode("//ScUrl").InnerText)
         Assert.Contains("<BadApp>a.exe</BadApp>" & vbCrLf & "<BadApp>b.exe</BadApp>", StoreValue("XMLBadware"))
         Assert.Contains("<serial>PEN-1</serial>" & vbCrLf & "<serial>PEN-2</serial>", StoreValue("XMLUsbPens"))
         Assert.Equal("Defender", StoreValue("AVScanOverride"))
@@ -35,6 +38,18 @@ Public Class PluginTests
         Assert.Equal("C", StoreValue("TWMMCustomPath"))
         Assert.Equal(key, _SiteKeyI)
         Assert.True(UsingNewNameHelp)
+    End Sub
+
+    <Fact>
+    Public Sub LockedFirewallFileSkipsOnlyItsOwnSection()
+        Dim config As IConfig = New clsConfig
+        config.Initialize(Host)
+        Using locked As New FileStream(Path.Combine(Dir, "LTSvc", "TWFWCfg.wfw"), FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+            Assert.True(config.ProcessConfigData(FullConfig("0", NewKey())))
+        End Using
+        Assert.Equal("SV", File.ReadAllText(Path.Combine(Dir, "LTSvc", "TWFWCfgSrv.wfw")))
+        Assert.Equal("30", StoreValue("IsolateTimeout"))
+        Assert.Contains("Policy twnEnableUAC=1", LogText())
     End Sub
 
     <Fact>

@@ -63,7 +63,7 @@ Public MustInherit Class BriteRenTest
     ''' <summary>A config with every section; Table8 gives UseFips and the site key.</summary>
     Protected Shared Function FullConfig(usbWall As String, siteKey As String) As String
         Return "<NewDataSet><Table><LocationId>12</LocationId><twnEnableUAC>1</twnEnableUAC><twnEnableUsbWall>" & usbWall & "</twnEnableUsbWall></Table>" &
-            "<Table1><ScHost>sc.test</ScHost></Table1><Table2><BadApp>a.exe,b.exe</BadApp></Table2>" &
+            "<Table1><ScHost>sc.test</ScHost><ScUrl>https://sc.test/?a=1&amp;b=2</ScUrl></Table1><Table2><BadApp>a.exe,b.exe</BadApp></Table2>" &
             "<Table3><Serial>PEN-1</Serial></Table3><Table3><Serial>PEN-2</Serial></Table3>" &
             "<Table4><AVName>Defender</AVName><AVParams>/quick</AVParams></Table4>" &
             "<Table5><Cfg>V1M=</Cfg></Table5><Table6><Cfg>U1Y=</Cfg></Table6><Table7><Except>CORP\svc</Except></Table7>" &
