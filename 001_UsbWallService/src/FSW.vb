@@ -17,6 +17,7 @@ Public Class FSW
         Do
             If USBWallService.FswKillSignal Then
                 USBWallService.FswKillSignal = False
+                USBWallService.DriveWatchList.Remove(drive.ToUpper)
                 Log("Watch on " & drive & " ended")
                 Exit Do
             End If

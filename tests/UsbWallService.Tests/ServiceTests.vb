@@ -116,6 +116,7 @@ Public Class DetectionTests
             WaitUntil(Function() LogText().Contains("Watch on E: ended"))
         End Using
         Assert.False(USBWallService.FswKillSignal)
+        Assert.DoesNotContain("E:", USBWallService.DriveWatchList)
         Assert.Equal(0, Mask())
     End Sub
 
