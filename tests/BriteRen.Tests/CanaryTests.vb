@@ -92,14 +92,15 @@ Public Class CanaryTests
     <Fact>
     Public Sub ChangedBaitIsRewrittenAndAlertedButTouchIsNot()
         SetUp()
+        File.SetLastWriteTime(Bait("A-BriteRen-X47.pdf"), Now.AddMinutes(1))
+        Threading.Thread.Sleep(3000)
+        Assert.Empty(TrayHost.Calls)
+
+        ' A tamper raises several events, each on its own thread; the alerts after the first fall
+        ' in the throttle window.
         Tamper(Bait("A-BriteRen-X48.docx"))
         WaitUntil(Function() TrayHost.Calls.Count = 1 AndAlso HoldsCanary("A-BriteRen-X48.docx"))
         Assert.Equal(New Object() {9090, "Ticket", 4, Bait("A-BriteRen-X48.docx"), "changed"}, TrayHost.Calls.First)
-
-        ResetThrottle()
-        File.SetLastWriteTime(Bait("A-BriteRen-X47.pdf"), Now.AddMinutes(1))
-        Threading.Thread.Sleep(3000)
-        Assert.Equal(1, TrayHost.Calls.Count)
     End Sub
 
     <Fact>
