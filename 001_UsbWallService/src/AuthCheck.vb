@@ -9,7 +9,7 @@ Public Class AuthCheck
     ' True in enhanced (fips) mode: the stamp is encrypted with the key that BriteRen serves.
     Public Shared Enhanced As Boolean = False
     ' The key from BriteRen, cached once fetched.
-    Public Shared HowToTxt As String = String.Empty
+    Public Shared SiteKey As String = String.Empty
     ' The stamp file at the root of a pen.
     Public Const StampFileName As String = "usbwall.stamp"
 

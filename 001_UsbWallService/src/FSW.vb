@@ -22,7 +22,7 @@ Public Class FSW
                 Exit Do
             End If
             ' A pen that is gone is left to the removal event, which ends the watch.
-            If IO.Directory.Exists(AuthCheck.PenRoot(drive)) AndAlso AuthCheck.GetDataFromPenStamp(drive, AuthCheck.HowToTxt) <> "bitlocked" Then
+            If IO.Directory.Exists(AuthCheck.PenRoot(drive)) AndAlso AuthCheck.GetDataFromPenStamp(drive, AuthCheck.SiteKey) <> "bitlocked" Then
                 Log("Drive " & drive & " unlocked")
                 USBWallService.DriveWatchList.Remove(drive.ToUpper)
                 Using w As New USBWallService

@@ -143,14 +143,14 @@ Public Class USBWallService
                 Log("Enhanced evaluation.")
                 ' The key is fetched once and then cached. An empty result stays empty, so the
                 ' next evaluation asks again, and a drive is locked while no key is available.
-                If String.IsNullOrEmpty(AuthCheck.HowToTxt) Then
-                    AuthCheck.HowToTxt = String.Empty
+                If String.IsNullOrEmpty(AuthCheck.SiteKey) Then
+                    AuthCheck.SiteKey = String.Empty
                     Try
-                        AuthCheck.HowToTxt = GetHelpText()
+                        AuthCheck.SiteKey = GetSiteKey()
                     Catch ex As Exception
                         Log("Did not get key from BriteRen " + ex.Message)
                     End Try
-                    If String.IsNullOrEmpty(AuthCheck.HowToTxt) Then
+                    If String.IsNullOrEmpty(AuthCheck.SiteKey) Then
                         LockDrive(DriveLetter, False)
                         Log("Drive " + DriveLetter.ToString + " Locked - no key.")
                         Exit Sub
@@ -159,7 +159,7 @@ Public Class USBWallService
                     End If
                 End If
 
-                serial = AuthCheck.GetDataFromPenStamp(DriveLetter.ToString, AuthCheck.HowToTxt.ToString)
+                serial = AuthCheck.GetDataFromPenStamp(DriveLetter.ToString, AuthCheck.SiteKey.ToString)
             Else
                 Log("Standard check")
                 serial = AuthCheck.GetDataFromPenStamp(DriveLetter.ToString)
@@ -208,8 +208,8 @@ Public Class USBWallService
         End Try
     End Sub
 
-    Private Shared Function GetHelpText() As String
-        Dim HowToText As String = String.Empty
+    Private Shared Function GetSiteKey() As String
+        Dim siteKey As String = String.Empty
         Try
             ' If there is no connection within 2000 ms, an empty string is returned and the caller
             ' locks the drive. Only the first line sent over the pipe is used.
@@ -222,13 +222,13 @@ Public Class USBWallService
                     End Try
                 End If
                 Dim MyStream As New StreamReader(Pipe)
-                HowToText = MyStream.ReadLine()
+                siteKey = MyStream.ReadLine()
                 Pipe.Close()
             End Using
         Catch ex As Exception
             Log(MethodBase.GetCurrentMethod.ToString + " threw exception: " + ex.GetBaseException.ToString + "- " + ex.Message)
         End Try
-        Return HowToText
+        Return siteKey
     End Function
 
     Private Sub NewPenDetectedInPort(sender As Object, e As EventArrivedEventArgs) Handles m_MediaConnectWatcher.EventArrived

@@ -9,7 +9,7 @@ Imports Microsoft.Win32
 ''' code in this plug-in: with UseFips it serves the site key to the USB wall service.
 ''' </summary>
 Public Class BriteRenPolicy
-    ' The pipe that the USB wall service reads its key from (GetHelpText).
+    ' The pipe that the USB wall service reads its key from (GetSiteKey).
     Public Const KeyPipeName As String = "{af281300-3541-4d49-9c31-005efd500a0d}"
     Private Shared KeyServer As Thread
     Private Shared ServedKey As String = String.Empty
@@ -40,7 +40,7 @@ Public Class BriteRenPolicy
     Public Shared Function PolicyAction(pol As Policy, host As IServiceHost4) As PolicyResult
         Dim result As New PolicyResult With {.Policy = pol, .PreviousValue = If(KeyServer Is Nothing, "0", "1")}
         Try
-            If pol.Value = "*UNDO*" OrElse (pol.FieldName = "twnEnableUsbWall" AndAlso (pol.Value <> "1" OrElse Not UsingNewNameHelp)) Then
+            If pol.Value = "*UNDO*" OrElse (pol.FieldName = "twnEnableUsbWall" AndAlso (pol.Value <> "1" OrElse Not UseFips)) Then
                 result.MadeaChange = StopKeyServer()
                 result.Message = If(result.MadeaChange, "USB wall key server stopped", "Nothing to undo")
             ElseIf pol.FieldName = "twnEnableUsbWall" Then

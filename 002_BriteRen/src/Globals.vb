@@ -14,7 +14,7 @@ Public Module Globals
     ' The site key from config (Table8/SiteKeyI); kept in memory only.
     Public _SiteKeyI As String = String.Empty
     ' Set when config gives UseFips: the USB wall runs in enhanced mode and needs the key.
-    Public UsingNewNameHelp As Boolean = False
+    Public UseFips As Boolean = False
     Public AltAdminName As String = String.Empty
 
     ''' <summary>

@@ -358,7 +358,7 @@ Public Class clsConfig
                 Dim xmlnodeIsoRMsgTitle As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/IsolateRestoreTitle")
                 Dim xmlnodeIsoRMsgBody As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/IsolateRestoreBody")
                 Dim xmlnodeTWAdminNotice As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/TWAdminNotice")
-                Dim xmlnodePartialFips As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/UseFips")
+                Dim xmlnodeUseFips As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/UseFips")
                 Dim xmlnodeKeyI As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/SiteKeyI")
                 Dim xmlnodeAltName As XmlNodeList = xmldoc.SelectNodes("/NewDataSet/Table8/AltName")
 
@@ -474,18 +474,18 @@ Public Class clsConfig
                         RegistryKey.DeleteValue("TWAdminNotice", False)
                     End If
 
-                    If Not xmlnodePartialFips.Item(0).InnerText = "Nothing" Then
-                        ' Any UseFips value other than "Nothing" turns UsingNewNameHelp on.
+                    If Not xmlnodeUseFips.Item(0).InnerText = "Nothing" Then
+                        ' Any UseFips element other than "Nothing" turns UseFips on.
                         ' The text itself is only tested for Nothing, never parsed.
-                        UsingNewNameHelp = True
-                        If RegistryKey IsNot Nothing AndAlso xmlnodePartialFips.Item(0).InnerText IsNot Nothing Then
+                        UseFips = True
+                        If RegistryKey IsNot Nothing AndAlso xmlnodeUseFips.Item(0).InnerText IsNot Nothing Then
                             Logevent("Using new helpfile")
                         Else
                             Logevent("Helpfile critical error")
                         End If
                     Else
                         Logevent("Can not use new helpfile")
-                        UsingNewNameHelp = False
+                        UseFips = False
                     End If
 
                     ' When AltName is "Nothing", AltAdminName is left as it was, so an

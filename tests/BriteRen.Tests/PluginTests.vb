@@ -37,7 +37,7 @@ Public Class PluginTests
         Assert.Equal("30", StoreValue("IsolateTimeout"))
         Assert.Equal("C", StoreValue("TWMMCustomPath"))
         Assert.Equal(key, _SiteKeyI)
-        Assert.True(UsingNewNameHelp)
+        Assert.True(UseFips)
     End Sub
 
     <Fact>

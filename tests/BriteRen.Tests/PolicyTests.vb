@@ -41,7 +41,7 @@ Public Class PolicyTests
 
     <Fact>
     Public Sub UsbWallWithoutAnyKeyFails()
-        UsingNewNameHelp = True
+        UseFips = True
         Dim result As PolicyResult = BriteRenPolicy.PolicyAction(New Policy With {.ID = 3, .FieldName = "twnEnableUsbWall", .Value = "1"}, Host)
         Assert.True(result.Failed)
         Assert.Throws(Of TimeoutException)(Function() ReadKeyFromPipe())

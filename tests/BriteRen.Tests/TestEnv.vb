@@ -25,7 +25,7 @@ Public MustInherit Class BriteRenTest
         Registry.LocalMachine.CreateSubKey(StorePath).Close()
         XMLDataConfig = String.Empty
         _SiteKeyI = String.Empty
-        UsingNewNameHelp = False
+        UseFips = False
     End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
@@ -50,7 +50,7 @@ Public MustInherit Class BriteRenTest
         End Using
     End Function
 
-    ''' <summary>What the USB wall's GetHelpText reads: the first line on the key pipe.</summary>
+    ''' <summary>What the USB wall's GetSiteKey reads: the first line on the key pipe.</summary>
     Protected Shared Function ReadKeyFromPipe() As String
         Using pipe As New NamedPipeClientStream(".", BriteRenPolicy.KeyPipeName, PipeDirection.InOut)
             pipe.Connect(2000)

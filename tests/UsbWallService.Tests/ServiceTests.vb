@@ -162,12 +162,12 @@ Public Class DetectionTests
         Dim service As New USBWallService
         service.EvaluateDriveForLock("E:\")
         service.EvaluateDriveForLock("F:\")
-        Assert.Equal(key, AuthCheck.HowToTxt)
+        Assert.Equal(key, AuthCheck.SiteKey)
         Assert.True(FileSpy.AuthenticatedList.ContainsKey("E:"))
         Assert.Equal(32, Mask())
 
         BriteRen.TW_Undo.ExecuteLocationUndo("5", Nothing)
-        AuthCheck.HowToTxt = String.Empty
+        AuthCheck.SiteKey = String.Empty
         Pen("G", Encrypt("PEN-1", key))
         service.EvaluateDriveForLock("G:")
         Assert.Contains("Drive G: Locked - no key.", LogText())

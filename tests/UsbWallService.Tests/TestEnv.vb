@@ -27,7 +27,7 @@ Public MustInherit Class UsbWallTest
         Registry.LocalMachine.DeleteSubKeyTree(StorePath, False)
         Registry.LocalMachine.CreateSubKey(StorePath).Close()
         AuthCheck.Enhanced = False
-        AuthCheck.HowToTxt = String.Empty
+        AuthCheck.SiteKey = String.Empty
         USBWallService.WatchMode = False
         USBWallService.FswKillSignal = False
         USBWallService.DriveWatchList.Clear()
