@@ -58,7 +58,7 @@ Module OsOperations
                                 ' per-drive evaluation, and it is disposed straight away.
                                 Using w As USBWallService = New USBWallService
                                     For Each drive In WorkingDriveList
-                                        w.EvaluateDriveForLock(drive.ToString, False)
+                                        w.EvaluateDriveForLock(drive, False)
                                     Next
                                 End Using
                             End If
@@ -129,10 +129,9 @@ Module OsOperations
     Public Function GetApproveList() As String
         Dim apList As String = String.Empty
         Try
-            Dim rval As Microsoft.Win32.RegistryValueKind = RegistryValueKind.Unknown
             ' A missing value converts to RegistryValueKind.Unknown (0), which sends the
             ' lookup to the 64-bit registry view.
-            rval = CType(Microsoft.Win32.Registry.LocalMachine.GetValue("SOFTWARE\LabTech\Plugins\BriteRen\store\XMLUsbPens", Nothing), Microsoft.Win32.RegistryValueKind)
+            Dim rval As Microsoft.Win32.RegistryValueKind = CType(Microsoft.Win32.Registry.LocalMachine.GetValue("SOFTWARE\LabTech\Plugins\BriteRen\store\XMLUsbPens", Nothing), Microsoft.Win32.RegistryValueKind)
             If rval = RegistryValueKind.Unknown Then
                 Log("GetApproveList using secondary lookup")
                 Using baseKey = RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, RegistryView.Registry64), splitKey = baseKey.OpenSubKey("SOFTWARE\LabTech\Plugins\BriteRen\store")
@@ -158,11 +157,10 @@ Module OsOperations
     ''' are returned.
     ''' </summary>
     Public Function CheckUsbPorts() As List(Of String)
-        Dim treadResult As List(Of String) = New List(Of String)
+        Dim usbDrives As List(Of String) = New List(Of String)
         Try
-            Dim ExemptDrive = String.Empty
             'Add exclusion for the system drive
-            ExemptDrive = System.Environment.ExpandEnvironmentVariables("%SystemDrive%") & "\"
+            Dim ExemptDrive As String = System.Environment.ExpandEnvironmentVariables("%SystemDrive%") & "\"
             UsbWallService.ExemptDriveList.Add(ExemptDrive)
             Log("CheckUSB found system drive " & ExemptDrive & " and EXCLUDED it")
 
@@ -195,7 +193,7 @@ Module OsOperations
                             Log("CheckUSB found and added " & oDriveLetter)
                             ' Skips logical disks with an empty Name, which would yield only
                             ' "\".
-                            If oDriveLetter <> "\" Then treadResult.Add(oDriveLetter)
+                            If oDriveLetter <> "\" Then usbDrives.Add(oDriveLetter)
                         Else
                             'Exclude Fixed Drives
                             If ExemptDrive = oDriveLetter Then
@@ -211,7 +209,7 @@ Module OsOperations
         Catch ex As Exception
             Log(System.Reflection.MethodInfo.GetCurrentMethod.ToString & " threw exception: " & ex.GetBaseException.ToString & "- " & ex.Message)
         End Try
-        Return treadResult
+        Return usbDrives
     End Function
 
     ' TextConvert, shared with BriteRen, logs through Logevent.

@@ -24,21 +24,21 @@ Public Class USBWallService
 
     Protected Overrides Sub OnStart(ByVal cmdArgs() As String)
         Try
-            Log(Chr(13) + Chr(10))
+            Log(vbCrLf)
             Log("--------------------")
             Log("Service starting.  Update 9.44")
             ' Command is the whole process command line, so the flag is the text after the first
             ' hyphen. For example, "svc.exe -fips" splits into {"svc.exe ", "fips"}, and trimming
             ' gives "fips". With no hyphen, index 1 throws, CommandArg stays empty and the Case
             ' Else below ends the process.
-            Dim CLP() As String = Command.ToString.Split("-")
+            Dim CLP() As String = Command.Split("-")
             Dim CommandArg As String = String.Empty
             Try
-                CommandArg = CLP(1).ToString
+                CommandArg = CLP(1)
             Catch ex As Exception
                 Log("No CLP")
             End Try
-            Log("CLP: " + CommandArg.ToString)
+            Log("CLP: " + CommandArg)
 
             Select Case CommandArg.Trim.ToLower
                 Case "wall"
@@ -63,7 +63,7 @@ Public Class USBWallService
                 LockDrive()
                 CheckForCDRomException()
                 For Each drive In CheckUsbPorts()
-                    EvaluateDriveForLock(drive.ToString())
+                    EvaluateDriveForLock(drive)
                 Next
             Else
                 ' Watch mode only enumerates the ports. Its result is discarded and no drive is
@@ -96,7 +96,7 @@ Public Class USBWallService
 
         FileSpy.StopFileHandler()
 
-        Log("Service stopped." + Chr(13) + Chr(10))
+        Log("Service stopped." + vbCrLf)
         MyBase.Dispose()
     End Sub
 
@@ -134,7 +134,7 @@ Public Class USBWallService
     Public Sub EvaluateDriveForLock(DriveLetter As String, Optional BitlockerDelayed As Boolean = False)
         ' CheckUsbPorts gives "E:\", events give "E:"; Driv and the lists want "E:".
         DriveLetter = DriveLetter.TrimEnd("\"c)
-        Log("Evaluating drive " + DriveLetter.ToString)
+        Log("Evaluating drive " + DriveLetter)
         Try
 
             Dim serial As String = String.Empty
@@ -152,51 +152,50 @@ Public Class USBWallService
                     End Try
                     If String.IsNullOrEmpty(AuthCheck.SiteKey) Then
                         LockDrive(DriveLetter, False)
-                        Log("Drive " + DriveLetter.ToString + " Locked - no key.")
+                        Log("Drive " + DriveLetter + " Locked - no key.")
                         Exit Sub
                     Else
                         Log("Key request successful")
                     End If
                 End If
 
-                serial = AuthCheck.GetDataFromPenStamp(DriveLetter.ToString, AuthCheck.SiteKey.ToString)
+                serial = AuthCheck.GetDataFromPenStamp(DriveLetter, AuthCheck.SiteKey)
             Else
                 Log("Standard check")
-                serial = AuthCheck.GetDataFromPenStamp(DriveLetter.ToString)
+                serial = AuthCheck.GetDataFromPenStamp(DriveLetter)
             End If
 
             If serial = "bitlocked" Then
-                Log("Drive " + DriveLetter.ToString + " currently bitlocked.  Waiting for unlock event")
+                Log("Drive " + DriveLetter + " currently bitlocked.  Waiting for unlock event")
                 ' The letter is upper-cased because the removal handler compares it with ToUpper.
                 DriveWatchList.Add(DriveLetter.ToUpper)
                 LockDrive(DriveLetter, False)
 
-                Dim fw As New FSW
                 ' TargetDrive is set on the class, not on an instance, so it has to be assigned
                 ' before the thread starts. The thread is a background thread, so it never keeps
                 ' the process alive.
-                FSW.TargetDrive = DriveLetter.ToString
+                FSW.TargetDrive = DriveLetter
                 trd = New Thread(AddressOf FSW.StartWatch)
                 trd.IsBackground = True
                 trd.Start()
                 Exit Sub
             ElseIf String.IsNullOrEmpty(serial) Then
                 LockDrive(DriveLetter, False)
-                Log("Drive " + DriveLetter.ToString + " Locked - no stamp.")
+                Log("Drive " + DriveLetter + " Locked - no stamp.")
                 Exit Sub
             ElseIf AuthCheck.StampIsValid(serial, DriveLetter) = False AndAlso AuthCheck.Enhanced = False Then
                 LockDrive(DriveLetter, False)
-                Log("Drive " + DriveLetter.ToString + " Locked - invalid stamp.")
+                Log("Drive " + DriveLetter + " Locked - invalid stamp.")
                 Exit Sub
             ElseIf AuthCheck.SerialIsApproved(serial) = False Then
                 LockDrive(DriveLetter, False)
-                Log("Drive " + DriveLetter.ToString + " Locked - unapproved stamp.")
+                Log("Drive " + DriveLetter + " Locked - unapproved stamp.")
                 Exit Sub
             Else
-                Log("Drive " + DriveLetter.ToString + " is approved for use.")
+                Log("Drive " + DriveLetter + " is approved for use.")
                 ' Approved drives are recorded here. The removal handler drops them from this
                 ' list, so a drive that is inserted again is evaluated again.
-                FileSpy.AuthenticatedList.Add(DriveLetter.ToString, serial)
+                FileSpy.AuthenticatedList.Add(DriveLetter, serial)
 
                 If BitlockerDelayed = True Then
                     LockDrive(DriveLetter, True)
@@ -244,21 +243,21 @@ Public Class USBWallService
             End If
 
             If eTypeI = 2 Then
-                Log("Drive " + USBDrive.ToString + " inserted.")
+                Log("Drive " + USBDrive + " inserted.")
                 If USBWallService.WatchMode = True Then
                     Exit Sub
                 End If
                 If ExceptCD = True Then
-                    If IsCDRom(USBDrive.ToString) Then
+                    If IsCDRom(USBDrive) Then
                         Log("Ignoring CDRom")
                         Exit Sub
                     End If
                 End If
-                EvaluateDriveForLock(USBDrive.ToString)
+                EvaluateDriveForLock(USBDrive)
             End If
 
             If eTypeI = 3 Then
-                Log("Drive " + USBDrive.ToString + " removed.")
+                Log("Drive " + USBDrive + " removed.")
                 If USBWallService.WatchMode = True Then
                     Log("WatchMode active, unlock action supressed")
                     Exit Sub
@@ -266,8 +265,8 @@ Public Class USBWallService
                 ' On removal, an approved drive is only forgotten. Any other drive gets
                 ' LockDrive(..., True), and if it was waiting for unlock, its watcher thread is
                 ' signalled.
-                If FileSpy.AuthenticatedList.ContainsKey(USBDrive.ToString) = True Then
-                    FileSpy.AuthenticatedList.Remove(USBDrive.ToString)
+                If FileSpy.AuthenticatedList.ContainsKey(USBDrive) = True Then
+                    FileSpy.AuthenticatedList.Remove(USBDrive)
                 Else
                     LockDrive(USBDrive, True)
                     If DriveWatchList.Contains(USBDrive.ToUpper) Then
@@ -283,7 +282,7 @@ Public Class USBWallService
     End Sub
 
     Private Function IsCDRom(ByVal drive As String) As Boolean
-        Dim result As String = False
+        Dim result As Boolean = False
         Try
             Dim USBDI As New DriveInfo(drive)
             If USBDI.DriveType.ToString.ToLower = "cdrom" Then
