@@ -96,7 +96,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         trayHost = host
     End Sub
 
-    Private Shadows Function MessageFromService(ByVal parameters As Object) As Object Implements ITray.MessageFromService
+    Private Function MessageFromService(ByVal parameters As Object) As Object Implements ITray.MessageFromService
 
         Dim resp As String = "Success"
         Try
@@ -111,7 +111,6 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             If strDocPath = "*UNDO*" OrElse strDocPath = "*USERUNDO*" Then
                 Logevent("Tray received Undo command")
                 RansomwareMonitorIsActive = False
-                KillHandles(0, True)
                 KillHandles(0, True)
                 If strDocPath = "*USERUNDO*" Then RemoveBaitFiles()
                 Return Nothing
@@ -233,7 +232,6 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString() & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Exit Sub
     End Sub
     'KILL HANDLES
     Private Sub KillHandles(ByVal TargetWatcherId As Integer, Optional ByVal FullWipe As Boolean = False)
@@ -285,7 +283,6 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString() & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Exit Sub
     End Sub
 
     'REMOVECANARYFILES
@@ -297,25 +294,9 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             ConditionalDelete(LastBaitFolder & "\" & XlsxName)
             ConditionalDelete(LastBaitFolder & "\" & MdbName)
 
-            If Not String.IsNullOrEmpty(strCustomFileName) Then
-                Dim tempname As String = strCustomFileName.ToString & ".pdf"
-                tempname = strCustomFileName.ToString & ".docx"
-                tempname = strCustomFileName.ToString & ".xlsx"
-                tempname = strCustomFileName.ToString & ".mdb"
-            End If
-
-
-            If Not String.IsNullOrEmpty(NameOverride) Then
-                Dim tempname As String = NameOverride.ToString & ".pdf"
-                tempname = NameOverride.ToString & ".docx"
-                tempname = NameOverride.ToString & ".xlsx"
-                tempname = NameOverride.ToString & ".mdb"
-            End If
-
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString() & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Exit Sub
     End Sub
 
     ''' <summary>
@@ -324,8 +305,8 @@ Public Class TraySetCanary : Implements ITray, IDisposable
     ''' </summary>
     Private Sub ConditionalDelete(ByVal FileName As String)
         Try
-            Logevent("Deleting: " & FileName.ToString)
-            If Not (File.Exists(FileName.ToString)) Then
+            Logevent("Deleting: " & FileName)
+            If Not (File.Exists(FileName)) Then
                 Logevent("Don't see file - aborting")
                 Exit Sub
             End If
@@ -339,14 +320,13 @@ Public Class TraySetCanary : Implements ITray, IDisposable
 
             If LastCrc = CrcValue Then
                 File.Delete(FileName)
-                Logevent("Deleted: " & FileName.ToString)
+                Logevent("Deleted: " & FileName)
             Else
                 Logevent("Target file does not match CRC - Aborting")
             End If
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Exit Sub
     End Sub
 
 
@@ -358,13 +338,13 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         Dim FoundCRC As String = String.Empty
         Try
             Dim MyCRC32 As New CRC32
-            Using MyFileStream As FileStream = New FileStream(filepath.ToString, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
+            Using MyFileStream As FileStream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
                 FoundCRC = MyCRC32.GetCrc32String(MyFileStream)
             End Using
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Logevent("FoundCRC = " & FoundCRC.ToString)
+        Logevent("FoundCRC = " & FoundCRC)
         Return FoundCRC
     End Function
 #End Region
@@ -383,7 +363,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         Try
             Dim MyCRC32 As New CRC32
             Dim FoundCRC As String
-            Using MyFileStream As FileStream = New FileStream(filepath.ToString, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
+            Using MyFileStream As FileStream = New FileStream(filepath, FileMode.Open, FileAccess.Read, FileShare.Read, 8192)
                 FoundCRC = MyCRC32.GetCrc32String(MyFileStream)
             End Using
             If FoundCRC = CrcValue Then
@@ -414,7 +394,6 @@ Public Class TraySetCanary : Implements ITray, IDisposable
             ' watcher is turned back on.
             Dim ExtensionId As Integer = ConvertFilenameToId(e.Name)
             KillHandles(ExtensionId)
-            KillHandles(ExtensionId)
 
             If FileChangeEvaluate(e, ExtensionId) = True Then
                 If ExtensionId = 1 Then TraySystemWatcher1.EnableRaisingEvents = True
@@ -427,7 +406,6 @@ Public Class TraySetCanary : Implements ITray, IDisposable
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString() & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex.Message)
         End Try
-        Exit Sub
     End Sub
 #End Region
 
@@ -470,14 +448,14 @@ Public Class TraySetCanary : Implements ITray, IDisposable
                 If IsOriginal = False Then
                     Logevent("Tray taking action on CHANGED")
                     Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
-                    MakeHoneyPot(strPathToRegen, e.Name.ToString, True)
+                    MakeHoneyPot(strPathToRegen, e.Name, True)
                     CallServiceOps(e)
                 End If
 
             ElseIf e.ChangeType = WatcherChangeTypes.Deleted Then
                 Logevent("Deletion being evaluated")
                 Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
-                MakeHoneyPot(strPathToRegen, e.Name.ToString, False)
+                MakeHoneyPot(strPathToRegen, e.Name, False)
 
                 If AlertOnDelete = True Then
                     Logevent("Tray taking action on DELETED")
@@ -488,7 +466,7 @@ Public Class TraySetCanary : Implements ITray, IDisposable
                 Logevent("Rename being evaluated")
                 If AlertOnDelete = True Then
                     Logevent("Taking action on RENAMED")
-                    Logevent("FileName: " & e.Name.ToString)
+                    Logevent("FileName: " & e.Name)
                     CallServiceOps(e, True)
                 End If
 
@@ -507,16 +485,14 @@ Public Class TraySetCanary : Implements ITray, IDisposable
                 Logevent("Tray waiting one sec")
                 wait(1)
                 Try
-                    Dim TargetFileContents As String = String.Empty
-
-                    TargetFileContents = ReadTargetFile(e.FullPath)
-                    If TargetFileContents <> MalWareWatchCanaryText.WordDocument.ToString() Then
+                    Dim TargetFileContents As String = ReadTargetFile(e.FullPath)
+                    If TargetFileContents <> MalWareWatchCanaryText.WordDocument Then
                         Logevent("Tray taking action on CHANGED")
                         If File.Exists(e.FullPath) = True Then
                             File.Delete(e.FullPath)
                         End If
                         Dim strPathToRegen As String = IO.Path.GetDirectoryName(e.FullPath)
-                        MakeHoneyPot(strPathToRegen, e.Name.ToString, True)
+                        MakeHoneyPot(strPathToRegen, e.Name, True)
                         CallServiceOps(e)
                         Result = True
                     End If
@@ -570,19 +546,18 @@ ProceedToAlert:
 
             If RenameEvent = True Then
 
-                Dim tmpDocPath As String = String.Empty
                 ' For a rename e.Name is the new name, so the folder is joined with the old name to
                 ' report the original path. For example, "C:\Docs\b.pdf" renamed from "a.pdf"
                 ' gives "C:\Docs" and then "C:\Docs\a.pdf".
-                tmpDocPath = IO.Path.GetDirectoryName(e.FullPath)
-                Dim tmpFileName As String = CType(e, RenamedEventArgs).OldName.ToString
+                Dim tmpDocPath As String = IO.Path.GetDirectoryName(e.FullPath)
+                Dim tmpFileName As String = CType(e, RenamedEventArgs).OldName
                 serviceParams.Add(ReceivedAlertAction)
                 serviceParams.Add(ReceivedAlertTemplate)
-                serviceParams.Add(tmpDocPath.ToString & "\" & tmpFileName.ToString)
-                serviceParams.Add("was Renamed to '" & e.Name.ToString & "'")
+                serviceParams.Add(tmpDocPath & "\" & tmpFileName)
+                serviceParams.Add("was Renamed to '" & e.Name & "'")
             End If
 
-            Result = (trayHost.CallServicePlugin(0, 9090, serviceParams))
+            Result = trayHost.CallServicePlugin(0, 9090, serviceParams)
 
         Catch ex As Exception
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex.Message)
@@ -638,9 +613,8 @@ ProceedToAlert:
             If HomePathToCheck = Nothing Then Return False
             shortFileName = Path.GetFileName(shortFileName)
             If File.Exists(HomePathToCheck & "\" & shortFileName) Then
-                Dim ExistingText As String = String.Empty
-                ExistingText = ReadTargetFile(HomePathToCheck & "\" & shortFileName)
-                If ExistingText <> MalWareWatchCanaryText.WordDocument.ToString Then
+                Dim ExistingText As String = ReadTargetFile(HomePathToCheck & "\" & shortFileName)
+                If ExistingText <> MalWareWatchCanaryText.WordDocument Then
                     Logevent("Overwriting existing file " & shortFileName)
                     MakeHoneyPot(HomePathToCheck, shortFileName, True)
                 End If
@@ -674,7 +648,7 @@ ProceedToAlert:
                 Directory.CreateDirectory(HomePath)
             End If
 
-            Dim FullName As String = Trim(HomePath.ToString & "\" & FileNameAndType.ToString)
+            Dim FullName As String = Trim(HomePath & "\" & FileNameAndType)
             'Since there is file change handling going on with many of these honeypot files
             'for updates, switch off the associated handler BEFORE deleting it.  It will be 
             'resumed in that box when the changed file is found.
@@ -687,13 +661,13 @@ ProceedToAlert:
             End If
 
 
-            File.WriteAllText(FullName, MalWareWatchCanaryText.WordDocument.ToString())
+            File.WriteAllText(FullName, MalWareWatchCanaryText.WordDocument)
             If HideBaitFiles = True Then
-                File.SetAttributes(HomePath.ToString() & "\" & FileNameAndType.ToString(), System.IO.FileAttributes.Hidden)
+                File.SetAttributes(HomePath & "\" & FileNameAndType, System.IO.FileAttributes.Hidden)
             End If
 
             Using ServiceObject As New ServiceInstaller
-                ServiceObject.ExecuteDOSCommand(1, {0, HomePath.ToString() & "\" & FileNameAndType.ToString()})
+                ServiceObject.ExecuteDOSCommand(1, {0, HomePath & "\" & FileNameAndType})
             End Using
             File.GetAccessControl(FullName)
             Dim NewAccessControl As FileSystemAccessRule = New FileSystemAccessRule(1, FileSystemRights.FullControl, AccessControlType.Allow)
@@ -706,11 +680,11 @@ ProceedToAlert:
                 wait(1)
                 Dim FullName As String
                 If FileNameAndType IsNot Nothing Then
-                    FullName = Trim(HomePath.ToString & "\" & FileNameAndType.ToString)
+                    FullName = Trim(HomePath & "\" & FileNameAndType)
                 Else
                     FullName = Trim(HomePath)
                 End If
-                File.WriteAllText(FullName, MalWareWatchCanaryText.WordDocument.ToString())
+                File.WriteAllText(FullName, MalWareWatchCanaryText.WordDocument)
 
             Catch ex1 As Exception
                 Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString & " threw exception: " & ex.GetBaseException.ToString() & "- " & ex1.Message)
