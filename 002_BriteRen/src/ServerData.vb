@@ -4,15 +4,15 @@ Public Class ServerData
     Private disposedValue As Boolean
 
     Public Function GetKey(aspHost As LabTech.Interfaces.IServiceHost4, KeyType As String, Optional RetryCount As Integer = 0) As String
-        Dim SiteKeyI As String = String.Empty
+        Dim FoundKey As String = String.Empty
         Dim Returns As String = String.Empty
 
         Try
-            If ShowEnhancedLogs Then Logevent("GetKey: " + KeyType.ToString)
+            If ShowEnhancedLogs Then Logevent("GetKey: " + KeyType)
 
             If aspHost Is Nothing Then
                 Logevent("Host is nothing - GetKey aborting")
-                Return SiteKeyI
+                Return FoundKey
             End If
 
             ' Kept so Dispose can release the host reference.
@@ -36,8 +36,8 @@ Public Class ServerData
 
             If Not Returns.Contains("|||") Then
                 Logevent("Key request returned bad format.  Try: " + RetryCount.ToString)
-                If ShowEnhancedLogs Then Logevent("Received: " + Returns.ToString)
-                Logevent("Type: " + KeyType.ToString)
+                If ShowEnhancedLogs Then Logevent("Received: " + Returns)
+                Logevent("Type: " + KeyType)
                 ' RetryCount starts at 0 and is shared with the empty-key check below. This path
                 ' allows at most three calls (counts 0, 1, 2), and earlier bad-format retries use
                 ' up empty-key retries.
@@ -55,17 +55,17 @@ Public Class ServerData
             Dim SplitReturns() As String = Returns.Split(New String() {"|||"}, StringSplitOptions.RemoveEmptyEntries)
             Dim XMLDoc As New Xml.XmlDocument
 
-            If Not String.IsNullOrEmpty(SplitReturns(0).ToString) Then
-                XMLDoc.LoadXml(SplitReturns(0).ToString)
+            If Not String.IsNullOrEmpty(SplitReturns(0)) Then
+                XMLDoc.LoadXml(SplitReturns(0))
 
                 ' A missing node yields Nothing, so InnerText throws into the catch with no retry.
-                If KeyType = "I" Then SiteKeyI = XMLDoc.SelectSingleNode(String.Format("//NewDataSet/Table/SiteKeyI")).InnerText
-                If KeyType = "II" Then SiteKeyI = XMLDoc.SelectSingleNode(String.Format("//NewDataSet/Table/SiteKeyII")).InnerText
-                If KeyType = "III" Then SiteKeyI = XMLDoc.SelectSingleNode(String.Format("//NewDataSet/Table/XferKey")).InnerText
+                If KeyType = "I" Then FoundKey = XMLDoc.SelectSingleNode("//NewDataSet/Table/SiteKeyI").InnerText
+                If KeyType = "II" Then FoundKey = XMLDoc.SelectSingleNode("//NewDataSet/Table/SiteKeyII").InnerText
+                If KeyType = "III" Then FoundKey = XMLDoc.SelectSingleNode("//NewDataSet/Table/XferKey").InnerText
             End If
 
             'need to check for empty again and do retries if necessary
-            If String.IsNullOrEmpty(SiteKeyI) Then
+            If String.IsNullOrEmpty(FoundKey) Then
                 Logevent("Key request returned empty string.  Try: " + RetryCount.ToString)
                 ' This aborts only once the shared counter passes 4.
                 If RetryCount > 4 Then
@@ -83,7 +83,7 @@ Public Class ServerData
             Logevent(System.Reflection.MethodBase.GetCurrentMethod.ToString + " threw exception: " + ex.GetBaseException.ToString() + "- " + ex.Message)
         End Try
 
-        Return SiteKeyI
+        Return FoundKey
     End Function
 
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)

@@ -30,9 +30,7 @@ Public Class TrayGetPath
     ''' not be read.
     ''' </summary>
     Public Function MessageFromService(parameters As Object) As Object Implements ITray.MessageFromService
-        Dim strMyDocuments As String = MyDocuments()
-        Dim ReturnValue As String = String.Empty
-        Return strMyDocuments
+        Return MyDocuments()
     End Function
 
     ' API to return the My Documents path
@@ -41,7 +39,6 @@ Public Class TrayGetPath
     ' Function to handle API call and send back some sort of String
     Public Function MyDocuments() As String
         Dim strMyDocuments As String
-        Dim Null As String = Nothing
         Try
             ' SHGetFolderPath needs a buffer of at least MAX_PATH (260) characters.
             Dim sPath As New StringBuilder(260)
@@ -57,7 +54,7 @@ Public Class TrayGetPath
         End Try
         ' Reached on a non-zero result, an empty path or an exception, so callers must handle
         ' Nothing.
-        Return Null
+        Return Nothing
     End Function
 
     ReadOnly Property Name As String Implements ITray.Name

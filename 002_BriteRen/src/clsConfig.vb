@@ -226,12 +226,12 @@ Public Class clsConfig
                         ' override. The False argument means no error is raised if the value
                         ' is already absent.
                         If Not String.IsNullOrEmpty(AVName) Then
-                            RegistryKey.SetValue("AVScanOverride", AVName.ToString)
+                            RegistryKey.SetValue("AVScanOverride", AVName)
                         Else
                             RegistryKey.DeleteValue("AVScanOverride", False)
                         End If
                         If Not String.IsNullOrEmpty(AVParams) Then
-                            RegistryKey.SetValue("AVScanParameters", AVParams.ToString)
+                            RegistryKey.SetValue("AVScanParameters", AVParams)
                         Else
                             RegistryKey.DeleteValue("AVScanParameters", False)
                         End If
@@ -260,9 +260,8 @@ Public Class clsConfig
                     ' logging the "not a valid Base64 String" message and no file is written.
                     If IsBase64(XmlFisData) Then
                         If XmlFisData IsNot Nothing Then
-                            Dim b64 As String = XmlFisData
                             Logevent("Creating Workstation Firewall Config File on Remote...")
-                            Dim bytes As Byte() = Convert.FromBase64String(b64)
+                            Dim bytes As Byte() = Convert.FromBase64String(XmlFisData)
                             ' FileMode.Create overwrites any existing TWFWCfg.wfw, so each run
                             ' replaces the previous workstation config rather than adding to
                             ' it.
@@ -284,13 +283,9 @@ Public Class clsConfig
             Try 'Read Server Base64 TWFWCfg From Config, Write to .wfw File for Import After Install
                 Dim xmlnode6 As XmlNode = xmldoc.SelectSingleNode("/NewDataSet/Table6")
                 If xmlnode6 IsNot Nothing AndAlso xmlnode6.HasChildNodes Then
-                    Dim i2 As Integer
-                    ' i2 has not been assigned yet, so it is 0 here (the Integer default) and
-                    ' the first child is the one tested against "Nothing", as in the
-                    ' workstation block.
-                    If Not xmlnode6.ChildNodes(i2).InnerText = "Nothing" Then
-                        For i2 = 0 To xmlnode6.ChildNodes.Count - 1
-                            XmlSvrFisData = xmlnode6.ChildNodes(i2).InnerText
+                    If Not xmlnode6.ChildNodes(0).InnerText = "Nothing" Then
+                        For i = 0 To xmlnode6.ChildNodes.Count - 1
+                            XmlSvrFisData = xmlnode6.ChildNodes(i).InnerText
                         Next
                     Else
                         XmlSvrFisData = Nothing
@@ -298,9 +293,8 @@ Public Class clsConfig
 
                     If IsBase64(XmlSvrFisData) Then
                         If XmlSvrFisData IsNot Nothing Then
-                            Dim b64 As String = XmlSvrFisData
                             Logevent("Creating Server Firewall Config File on Remote...")
-                            Dim bytes As Byte() = Convert.FromBase64String(b64)
+                            Dim bytes As Byte() = Convert.FromBase64String(XmlSvrFisData)
                             ' The server config goes to its own file, TWFWCfgSrv.wfw, and is
                             ' overwritten the same way as the workstation file.
                             Using stream As New FileStream(Environment.ExpandEnvironmentVariables("%windir%\LTSvc\TWFWCfgSrv.wfw"), FileMode.Create)
@@ -389,7 +383,7 @@ Public Class clsConfig
                                 ' The site key is kept only in _SiteKeyI in memory. It is
                                 ' never written to the registry, so it must be set again on
                                 ' every config run.
-                                _SiteKeyI = xmlnodeKeyI.Item(0).InnerText.ToString
+                                _SiteKeyI = xmlnodeKeyI.Item(0).InnerText
                             Else
                                 Logevent("Sitekey critical error")
                             End If
@@ -493,7 +487,7 @@ Public Class clsConfig
                     If Not xmlnodeAltName.Item(0).InnerText = "Nothing" Then
                         If RegistryKey IsNot Nothing AndAlso xmlnodeAltName.Item(0).InnerText IsNot Nothing Then
                             AltAdminName = xmlnodeAltName.Item(0).InnerText
-                            Logevent("Using admin name override: " & AltAdminName.ToString())
+                            Logevent("Using admin name override: " & AltAdminName)
                         End If
                     End If
 

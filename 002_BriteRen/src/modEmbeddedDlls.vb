@@ -4,8 +4,6 @@ Imports System.Reflection
 Module modEmbeddedDLLs
     Public Resources As ArrayList
     Public Sub InitEmbeddedDllHandler()
-        Dim param As String = Join(Assembly.GetExecutingAssembly.GetManifestResourceNames(), ",")
-
         ' Filled before the handler is attached, so the handler never sees Resources as Nothing.
         Resources = New ArrayList(Assembly.GetExecutingAssembly.GetManifestResourceNames())
 
